@@ -144,6 +144,16 @@ Public Class AttributesDWindow
         p_editEvents = Nothing
     End Sub
 
+    ' Hook the editor's save and stop events to the handlers below.
+    Private Sub SetEditEvent_OnSave()
+        p_editEvents = OtherSubsFuncts.g_App.FindExtensionByName("ESRI Object Editor")
+        AddHandler p_editEvents.OnSaveEdits, AddressOf OnSaveEdits
+    End Sub
+    Private Sub SetEditEvent_OnStop()
+        p_editEvents = OtherSubsFuncts.g_App.FindExtensionByName("ESRI Object Editor")
+        AddHandler p_editEvents.OnStopEditing, AddressOf OnStopEditing
+    End Sub
+
     ' Outlines what should happen when saved.
     Private Sub OnSaveEdits()
         p_bSaveEdits = True

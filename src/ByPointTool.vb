@@ -18,9 +18,7 @@ Imports ESRI.ArcGIS.esriSystem
 ''' Tool that captures a crater from a single click on the map. The Guid, ComClass and ProgId values
 ''' must match the constants below, because ArcMap finds the tool through them.
 ''' </summary>
-<Guid("fa076b70-8852-4622-bf8e-5781119f1e48"), _
-  ClassInterface(ClassInterfaceType.None), _
-  ComClass("fa076b70-8852-4622-bf8e-5781119f1e48", "f1da07f8-2592-41e6-ac9d-86820e9cbcb1", "fa54e366-8483-456d-8dd3-330fce1778f4"), _
+<ComClass("fa076b70-8852-4622-bf8e-5781119f1e48", "f1da07f8-2592-41e6-ac9d-86820e9cbcb1", "fa54e366-8483-456d-8dd3-330fce1778f4"), _
   ProgId("CraterHelperClassLibrary.ByPointTool")> _
 Public NotInheritable Class ByPointTool
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseTool

@@ -19,8 +19,7 @@ Imports ESRI.ArcGIS.esriSystem
 ''' Tool that captures a crater as a polygon. Each mouse down adds a vertex and a double click
 ''' finishes the shape.
 ''' </summary>
-<Guid("3d3721ee-f826-45e0-8330-be4a6f45e2f7"), _
-  ClassInterface(ClassInterfaceType.None), ComClass("3d3721ee-f826-45e0-8330-be4a6f45e2f7", "b112192b-0a0d-4e1a-b392-97615521139a", "cfe4ca30-7148-4059-bc6a-a5b9e5f1ab76"), _
+<ComClass("3d3721ee-f826-45e0-8330-be4a6f45e2f7", "b112192b-0a0d-4e1a-b392-97615521139a", "cfe4ca30-7148-4059-bc6a-a5b9e5f1ab76"), _
   ProgId("CraterHelperClassLibrary.ByPolygonTool")> _
 Public NotInheritable Class ByPolygonTool
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseTool

@@ -12,8 +12,7 @@ Imports ESRI.ArcGIS.Carto
 ''' Toolbar that groups the crater tools and commands. It is registered as a command bar rather than
 ''' as a command.
 ''' </summary>
-<Guid("e064430f-9da7-463e-9d25-531a2894d2b2"), _
-  ClassInterface(ClassInterfaceType.None), ComClass("e064430f-9da7-463e-9d25-531a2894d2b2", "ae289b55-ee34-4808-b73c-1f72ff5ed01e", "068f8430-77a3-4051-a184-dd40557be855"), _
+<ComClass("e064430f-9da7-463e-9d25-531a2894d2b2", "ae289b55-ee34-4808-b73c-1f72ff5ed01e", "068f8430-77a3-4051-a184-dd40557be855"), _
   ProgId("CraterHelperClassLibrary.CraterHelperToolbar")> _
 Public NotInheritable Class CraterHelperToolbar
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseToolbar

@@ -17,8 +17,7 @@ Imports ESRI.ArcGIS.esriSystem
 ''' <summary>
 ''' Command rather than tool, so it acts immediately on click without any map interaction.
 ''' </summary>
-<Guid("7a268462-5c6d-4818-b69c-7a9914a829ab"), ClassInterface(ClassInterfaceType.None), _
- ComClass("7a268462-5c6d-4818-b69c-7a9914a829ab", "d5f6a6c3-bf82-4f8c-80b8-34d8f2197e25", _
+<ComClass("7a268462-5c6d-4818-b69c-7a9914a829ab", "d5f6a6c3-bf82-4f8c-80b8-34d8f2197e25", _
 "b5487d79-6ff4-456a-b7eb-6f8c9c505ed8"), ProgId("CraterHelperClassLibrary.DelGraphicsCommand")> _
 Public NotInheritable Class DelGraphicsCommand
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand

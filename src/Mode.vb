@@ -58,6 +58,21 @@ Partial Public Class Mode
 #End Region
 #End Region
 
+    Private p_category As String
+    Private p_caption As String
+    Private p_message As String
+    Private p_toolTip As String
+    Private p_name As String
+    Private p_notifyComplete As ESRI.ArcGIS.SystemUI.ICompletionNotify
+
+    ''' <summary>
+    ''' Hooks the editor's target-layer change to OnCurrentLayerChanged.
+    ''' </summary>
+    Private Sub SetEditEvent()
+        Dim pEditEvents As ESRI.ArcGIS.Editor.IEditEvents_Event = g_App.FindExtensionByName("ESRI Object Editor")
+        AddHandler pEditEvents.OnCurrentLayerChanged, AddressOf OnCurrentLayerChanged
+    End Sub
+
     Public Sub New()
         InitializeComponent()
         ' The category and name identify the command in the host's customize dialog.
