@@ -654,7 +654,7 @@ Namespace ESRI.ArcGIS.ADF.CATIDs
     Public NotInheritable Class MxCommands
         Public Shared ReadOnly ClassIds As New List(Of Guid)
         Public Shared Sub Register(ByVal regKey As String)
-            ClassIds.Add(ClassIdOf(regKey))
+            If Not ClassIds.Contains(ClassIdOf(regKey)) Then ClassIds.Add(ClassIdOf(regKey))
         End Sub
         Public Shared Sub Unregister(ByVal regKey As String)
             ClassIds.Remove(ClassIdOf(regKey))
@@ -664,7 +664,7 @@ Namespace ESRI.ArcGIS.ADF.CATIDs
     Public NotInheritable Class MxCommandBars
         Public Shared ReadOnly ClassIds As New List(Of Guid)
         Public Shared Sub Register(ByVal regKey As String)
-            ClassIds.Add(ClassIdOf(regKey))
+            If Not ClassIds.Contains(ClassIdOf(regKey)) Then ClassIds.Add(ClassIdOf(regKey))
         End Sub
         Public Shared Sub Unregister(ByVal regKey As String)
             ClassIds.Remove(ClassIdOf(regKey))
@@ -674,7 +674,7 @@ Namespace ESRI.ArcGIS.ADF.CATIDs
     Public NotInheritable Class MxDockableWindows
         Public Shared ReadOnly ClassIds As New List(Of Guid)
         Public Shared Sub Register(ByVal regKey As String)
-            ClassIds.Add(ClassIdOf(regKey))
+            If Not ClassIds.Contains(ClassIdOf(regKey)) Then ClassIds.Add(ClassIdOf(regKey))
         End Sub
         Public Shared Sub Unregister(ByVal regKey As String)
             ClassIds.Remove(ClassIdOf(regKey))

@@ -266,17 +266,14 @@ Namespace ESRI.ArcGIS.Geometry
             Dim y As Double = p.Y - pcs.Param("False_Northing")
             Dim lon0 As Double = pcs.Param("Central_Meridian")
             Dim lat0 As Double = pcs.Param("Latitude_Of_Origin")
-            Dim lat, lon As Double
+            Dim r As (lat As Double, lon As Double)
             If pcs.ProjectionType = esriSRProjectionType.esriSRProjection_TransverseMercator Then
                 Dim tm As New TransverseMercator(sph.SemiMajorAxis, Flattening(sph), pcs.Param("Scale_Factor"))
-                Dim x0, y0 As Double
-                tm.Forward(lon0, lat0, lon0, x0, y0)
-                tm.Reverse(lon0, x, y + y0, lat, lon)
+                r = tm.Reverse(lon0, x, y + tm.Forward(lon0, lat0, lon0).Item2)
             Else
-                Dim az As New AzimuthalEquidistant(New Geodesic(sph.SemiMajorAxis, Flattening(sph)))
-                az.Reverse(lat0, lon0, x, y, lat, lon)
+                r = New AzimuthalEquidistant(New Geodesic(sph.SemiMajorAxis, Flattening(sph))).Reverse(lat0, lon0, x, y)
             End If
-            Return New XY(lon, lat)
+            Return New XY(r.lon, r.lat)
         End Function
 
         Private Function FromGeographic(ByVal sr As ISpatialReference, ByVal p As XY) As XY
@@ -285,18 +282,15 @@ Namespace ESRI.ArcGIS.Geometry
             Dim sph As ISpheroid = pcs.GeographicCoordinateSystem.Datum.Spheroid
             Dim lon0 As Double = pcs.Param("Central_Meridian")
             Dim lat0 As Double = pcs.Param("Latitude_Of_Origin")
-            Dim x, y As Double
+            Dim r As (x As Double, y As Double)
             If pcs.ProjectionType = esriSRProjectionType.esriSRProjection_TransverseMercator Then
                 Dim tm As New TransverseMercator(sph.SemiMajorAxis, Flattening(sph), pcs.Param("Scale_Factor"))
-                Dim x0, y0 As Double
-                tm.Forward(lon0, lat0, lon0, x0, y0)
-                tm.Forward(lon0, p.Y, p.X, x, y)
-                y -= y0
+                r = tm.Forward(lon0, p.Y, p.X)
+                r.y -= tm.Forward(lon0, lat0, lon0).Item2
             Else
-                Dim az As New AzimuthalEquidistant(New Geodesic(sph.SemiMajorAxis, Flattening(sph)))
-                az.Forward(lat0, lon0, p.Y, p.X, x, y)
+                r = New AzimuthalEquidistant(New Geodesic(sph.SemiMajorAxis, Flattening(sph))).Forward(lat0, lon0, p.Y, p.X)
             End If
-            Return New XY(x + pcs.Param("False_Easting"), y + pcs.Param("False_Northing"))
+            Return New XY(r.x + pcs.Param("False_Easting"), r.y + pcs.Param("False_Northing"))
         End Function
 
         Public Function Convert(ByVal source As ISpatialReference, ByVal target As ISpatialReference, ByVal p As XY) As XY
