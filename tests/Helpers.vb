@@ -1,5 +1,6 @@
 Imports System.Reflection
 Imports ArcMap
+Imports CraterHelperClassLibrary
 Imports ESRI.ArcGIS.Geodatabase
 Imports NetTopologySuite.IO.Esri
 Imports NetTopologySuite.IO.Esri.Dbf.Fields
@@ -88,19 +89,26 @@ Public Module Helpers
         Return New NTS.MultiLineString({New NTS.LineString(c.ToArray())})
     End Function
 
-    ''' <summary>A folder with Craters (points) and Ejecta (polylines) in Mars 2000.</summary>
-    Public Function CraterFolder(Optional ByVal prj As String = MarsPrj, Optional ByVal flag As Boolean = False) As String
+    ''' <summary>
+    ''' A folder with Craters (three points) and Ejecta (two polylines) in Mars 2000, or in MarsTMPrj;
+    ''' the Craters get the named double fields (and FLAG) already, so no field is offered.
+    ''' </summary>
+    Public Function CraterFolder(Optional ByVal prj As String = MarsPrj, Optional ByVal flag As Boolean = False, Optional ByVal doubles As String = "") As String
         Dim d As String = NewFolder()
-        Dim extra As DbfField() = If(flag, {New DbfNumericInt32Field("FLAG", 1)}, Nothing)
-        Dim vals As Object()() = If(flag, {New Object() {Nothing}, New Object() {Nothing}, New Object() {Nothing}}, Nothing)
+        Dim extra As New List(Of DbfField)
+        If flag Then extra.Add(New DbfNumericInt32Field("FLAG", 1))
+        For Each n As String In doubles.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
+            extra.Add(New DbfNumericDoubleField(n, 18, 5))
+        Next
+        Dim vals As Object()() = Enumerable.Range(0, 3).Select(Function(i) New Object(extra.Count - 1) {}).ToArray()
         Dim craters As NTS.Geometry() = {Pt(137.2, -5.1), Pt(137.45, -4.85), Pt(137.05, -4.7)}
         Dim ejecta As NTS.Geometry() = {Line(137.1, -5.0, 137.3, -5.05, 137.25, -5.2), Line(137.38, -4.78, 137.52, -4.8, 137.5, -4.92)}
         If prj <> MarsPrj Then
             craters = craters.Select(Function(g) ToTM(g)).ToArray()
             ejecta = ejecta.Select(Function(g) ToTM(g)).ToArray()
         End If
-        WriteLayer(d, "Craters", ShapeType.Point, craters, prj, extra, vals)
-        WriteLayer(d, "Ejecta", ShapeType.PolyLine, ejecta, prj, extra, If(vals Is Nothing, Nothing, vals.Take(2).ToArray()))
+        WriteLayer(d, "Craters", ShapeType.Point, craters, prj, extra.ToArray(), vals)
+        WriteLayer(d, "Ejecta", ShapeType.PolyLine, ejecta, prj, If(flag, {New DbfNumericInt32Field("FLAG", 1)}, Nothing), If(flag, vals, Nothing))
         Return d
     End Function
 
@@ -120,8 +128,16 @@ Public Module Helpers
 
     ''' <summary>Starts the host as Main does, on the folder, and starts editing it.</summary>
     Public Function Open(ByVal folder As String, Optional ByVal edit As Boolean = True) As Session
+        g_CraterHMode = 0
+        g_ExtentEnabled = False
+        g_LinkFeatures = False
+        g_sLinkPoint = Nothing
+        g_sLinkPolyline = Nothing
+        g_sLinkPointField = Nothing
+        g_sLinkPolylineField = Nothing
         Dim s As Session = Session.Start(folder)
         s.RefreshItems()
+        s.Form.Show()
         If edit Then s.Editor.StartEditing(s.Workspace)
         s.RefreshItems()
         Return s
@@ -195,7 +211,50 @@ Public Module Helpers
         Return fc.GetFeature(oid).Value(i)
     End Function
 
+    ''' <summary>The Set Attributes/Link Features window, opened by its toolbar button.</summary>
+    Public Function OpenWindow(ByVal s As Session) As Control
+        ClickButton(s, "Set Attributes/Link Features")
+        Return s.DockableWindows.Values.Single().Content
+    End Function
+
+    Public Function Find(Of T As Control)(ByVal window As Control, ByVal name As String) As T
+        Return CType(window.Controls.Find(name, True).Single(), T)
+    End Function
+
+    ''' <summary>Clicks a button of the window.</summary>
+    Public Sub Press(ByVal window As Control, ByVal name As String)
+        Raise(Find(Of Control)(window, name), "OnClick")
+    End Sub
+
+    ''' <summary>Opens a combo of the window, picks the item and closes it.</summary>
+    Public Sub Pick(ByVal window As Control, ByVal name As String, ByVal item As String)
+        Dim c As ComboBox = Find(Of ComboBox)(window, name)
+        Raise(c, "OnDropDown")
+        c.SelectedIndex = c.Items.IndexOf(item)
+        Raise(c, "OnDropDownClosed")
+    End Sub
+
+    Public Function Items(ByVal window As Control, ByVal name As String) As String()
+        Return Find(Of ComboBox)(window, name).Items.Cast(Of Object)().Select(Function(o) o.ToString()).ToArray()
+    End Function
+
     Public Function MapPoint(ByVal s As Session, ByVal p As Drawing.Point) As ESRI.ArcGIS.Geometry.IPoint
         Return s.View.ToMapPoint(p.X, p.Y)
+    End Function
+End Module
+
+Public Module Geo
+    ''' <summary>The lon/lat reached from a lon/lat along a geodesic.</summary>
+    Public Function Destination(ByVal lon As Double, ByVal lat As Double, ByVal azimuth As Double, ByVal km As Double) As Double()
+        Dim lat2, lon2 As Double
+        Mars.Direct(lat, lon, azimuth, km * 1000, lat2, lon2)
+        Return {lon2, lat2}
+    End Function
+
+    ''' <summary>The geodesic midpoint of two lon/lat points.</summary>
+    Public Function Midpoint(ByVal lon1 As Double, ByVal lat1 As Double, ByVal lon2 As Double, ByVal lat2 As Double) As Double()
+        Dim s, azi1, azi2 As Double
+        Mars.Inverse(lat1, lon1, lat2, lon2, s, azi1, azi2)
+        Return Destination(lon1, lat1, azi1, s / 2000)
     End Function
 End Module

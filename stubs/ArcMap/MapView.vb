@@ -55,8 +55,11 @@ Public Class MapView
         Size = New Size(800, 600)
     End Sub
 
-    ''' <summary>The layers' full extent in map units, with a margin.</summary>
+    Private m_extent As IEnvelope
+
+    ''' <summary>The layers' full extent at opening, in map units, with a margin; edits keep the view.</summary>
     Public Function FullExtent() As IEnvelope
+        If m_extent IsNot Nothing Then Return m_extent
         Dim xs As New List(Of Double), ys As New List(Of Double)
         For Each l As IFeatureLayer In m_session.Map.LayerList
             Dim e As IEnvelope = CType(l, IGeoDataset).Extent
@@ -71,6 +74,7 @@ Public Class MapView
             Dim mx As Double = Math.Max(xs.Max() - xs.Min(), ys.Max() - ys.Min()) * 0.1 + 0.000001
             env = New Envelope With {.XMin = xs.Min() - mx, .XMax = xs.Max() + mx, .YMin = ys.Min() - mx, .YMax = ys.Max() + mx}
         End If
+        m_extent = env
         Return env
     End Function
 
