@@ -287,7 +287,7 @@ Public Class Session
             cmd.OnCreate(App)
             If TypeOf obj Is IToolControl Then
                 Dim c As Control = Control.FromHandle(New IntPtr(CType(obj, IToolControl).hWnd))
-                item.Button = New ToolStripControlHost(c) With {.AutoSize = False, .Size = c.Size}
+                item.Button = New ToolStripControlHost(c)
             Else
                 item.Button = New ToolStripButton(cmd.Caption) With {.ToolTipText = cmd.Tooltip}
                 AddHandler item.Button.Click, Sub() item.Execute()
@@ -297,7 +297,7 @@ Public Class Session
         Next
         Toolbars.Add(bar)
         Form.Controls.Add(bar)
-        bar.BringToFront()
+        View.BringToFront()
         Form.MainMenuStrip.SendToBack()
     End Sub
 
@@ -319,8 +319,10 @@ Public Class Session
         Return Items.First(Function(i) i.Caption = caption)
     End Function
 
+    ''' <summary>Closes the document: the current tool is deactivated and the windows close.</summary>
     Public Sub Close()
         m_timer.Stop()
+        App.CurrentTool = Nothing
         For Each w As ITableWindow In TableWindowClass.OpenWindows.ToList()
             CType(w, Form).Close()
         Next

@@ -135,8 +135,10 @@ Namespace ESRI.ArcGIS.Geodatabase
             End Get
         End Property
 
+        ''' <summary>Nothing for an index out of range, such as FindField's -1.</summary>
         Public ReadOnly Property Field(ByVal Index As Integer) As IField Implements IFields.Field
             Get
+                If Index < 0 OrElse Index >= List.Count Then Return Nothing
                 Return List(Index)
             End Get
         End Property
