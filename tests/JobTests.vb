@@ -397,4 +397,36 @@ Public Class JobTests
             s.Close()
         End Try
     End Sub
+    ''' <summary>Mode 6: the crater moves onto the outline, which is stored in Ejecta and linked to it.</summary>
+    <Fact>
+    Public Sub ByPolygonStoresTheOutlineLinkedToTheCrater()
+        Dim s As Session = Open(CraterFolder(flag:=True, doubles:="LAT LON RIM_DIA"))
+        Try
+            Dim w As Control = OpenWindow(s)
+            Find(Of CheckBox)(w, "chkLinkFeatures").Checked = True
+            Pick(w, "cmbTLayer", "Ejecta")
+            Pick(w, "cmbTField", "CRATER_ID")
+            Pick(w, "cmbSLayer", "Craters")
+            Pick(w, "cmbSField", "CRATER_ID")
+            ChooseMode(s, 6)
+            SelectAt(s, Pixel(s, 137.2, -5.1))
+            ClickButton(s, "By Polygon")
+            Dim px As Drawing.Point() = {Pixel(s, 137.0, -5.3), Pixel(s, 137.4, -5.25), Pixel(s, 137.45, -4.95), Pixel(s, 137.1, -4.9)}
+            Sketch(s, px)
+            Dim outline As IPointCollection = CType(Layer(s, "Ejecta").FeatureClass.GetFeature(2).Shape, IPointCollection)
+            Assert.Equal(5, outline.PointCount)
+            For i As Integer = 0 To 4
+                Dim m As IPoint = MapPoint(s, px(i Mod 4))
+                Assert.Equal(m.X, outline.Point(i).X, 6)
+                Assert.Equal(m.Y, outline.Point(i).Y, 6)
+            Next
+            Assert.Equal({101, 1}, {CInt(Value(s, "Ejecta", 2, "CRATER_ID")), CInt(Value(s, "Ejecta", 2, "FLAG"))})
+            Dim crater As IPoint = CType(Layer(s, "Craters").FeatureClass.GetFeature(0).Shape, IPoint)
+            Assert.Equal({crater.Y, crater.X}, {CDbl(Value(s, "Craters", 0, "LAT")), CDbl(Value(s, "Craters", 0, "LON"))})
+            Assert.NotEqual(137.2, crater.X)
+            Assert.True(CDbl(Value(s, "Craters", 0, "RIM_DIA")) > 0)
+        Finally
+            s.Close()
+        End Try
+    End Sub
 End Class
