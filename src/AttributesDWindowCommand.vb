@@ -1,5 +1,3 @@
-Imports System.Drawing
-Imports System.Runtime.InteropServices
 Imports ESRI.ArcGIS.ADF.CATIDs
 Imports ESRI.ArcGIS.ArcMapUI
 Imports ESRI.ArcGIS.Framework

@@ -7,8 +7,6 @@ Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.Display
 Imports ESRI.ArcGIS.Editor
-Imports System.Drawing
-Imports System.Runtime.InteropServices
 
 ''' <summary>
 ''' Tool that fits a circle through three points clicked on the rim; a double click finishes it.

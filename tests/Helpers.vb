@@ -1,4 +1,3 @@
-Imports System.Reflection
 Imports ArcMap
 Imports CraterHelperClassLibrary
 Imports ESRI.ArcGIS.Geodatabase

@@ -1,7 +1,6 @@
 ' Stand-in for the ArcObjects application-side namespaces (ESRI.ArcGIS.esriSystem, SystemUI,
 ' Framework, ArcMapUI, Carto, Display, Editor, ADF.BaseClasses and ADF.CATIDs): the interfaces that
 ' the host program implements, and the classes the add-in creates, with the members it calls.
-Imports System.Drawing
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.Geodatabase
 
