@@ -148,11 +148,7 @@ Public Class ErrorPathTests
         Dim s As Session = Open(CraterFolder(flag:=True))
         Try
             Dim w As Control = OpenWindow(s)
-            Find(Of CheckBox)(w, "chkLinkFeatures").Checked = True
-            Pick(w, "cmbTLayer", "Ejecta")
-            Pick(w, "cmbTField", "CRATER_ID")
-            Pick(w, "cmbSLayer", "Craters")
-            Pick(w, "cmbSField", "FLAG")
+            ChooseLink(w, "Ejecta", "CRATER_ID", "Craters", "FLAG")
             SelectAt(s, Pixel(s, 137.45, -4.85))
             SelectAt(s, Pixel(s, 137.52, -4.8), 1)
             Using d As New Dialogs()

@@ -233,6 +233,15 @@ Public Module Helpers
         Raise(c, "OnDropDownClosed")
     End Sub
 
+    ''' <summary>Turns linking on and picks the link layers and fields on the Link tab.</summary>
+    Public Sub ChooseLink(ByVal window As Control, ByVal target As String, ByVal targetField As String, ByVal source As String, ByVal sourceField As String)
+        Find(Of CheckBox)(window, "chkLinkFeatures").Checked = True
+        Pick(window, "cmbTLayer", target)
+        Pick(window, "cmbTField", targetField)
+        Pick(window, "cmbSLayer", source)
+        Pick(window, "cmbSField", sourceField)
+    End Sub
+
     Public Function Items(ByVal window As Control, ByVal name As String) As String()
         Return Find(Of ComboBox)(window, name).Items.Cast(Of Object)().Select(Function(o) o.ToString()).ToArray()
     End Function

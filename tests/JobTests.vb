@@ -403,11 +403,7 @@ Public Class JobTests
         Dim s As Session = Open(CraterFolder(flag:=True, doubles:="LAT LON RIM_DIA"))
         Try
             Dim w As Control = OpenWindow(s)
-            Find(Of CheckBox)(w, "chkLinkFeatures").Checked = True
-            Pick(w, "cmbTLayer", "Ejecta")
-            Pick(w, "cmbTField", "CRATER_ID")
-            Pick(w, "cmbSLayer", "Craters")
-            Pick(w, "cmbSField", "CRATER_ID")
+            ChooseLink(w, "Ejecta", "CRATER_ID", "Craters", "CRATER_ID")
             ChooseMode(s, 6)
             SelectAt(s, Pixel(s, 137.2, -5.1))
             ClickButton(s, "By Polygon")

@@ -218,16 +218,26 @@ Namespace ESRI.ArcGIS.Display
         Public Property Style As esriSimpleFillStyle Implements ISimpleFillSymbol.Style
     End Class
 
+    ''' <summary>A sketch on a display that follows the pointer and gains clicked points.</summary>
+    Public Interface INewSketchFeedback
+        Property Display As IScreenDisplay
+        Sub Start(ByVal point As IPoint)
+        Sub AddPoint(ByVal point As IPoint)
+        Sub MoveTo(ByVal point As IPoint)
+    End Interface
+
     ''' <summary>
     ''' A rubber band on a display. Started feedbacks are listed in Active until they stop, so the
     ''' host can draw them; each change invalidates the display.
     ''' </summary>
     Public MustInherit Class FeedbackBase
+        Implements INewSketchFeedback
+
         Public Shared ReadOnly Active As New List(Of FeedbackBase)
         Protected ReadOnly m_points As New List(Of IPoint)
         Protected m_current As IPoint
 
-        Public Property Display As IScreenDisplay
+        Public Property Display As IScreenDisplay Implements INewSketchFeedback.Display
 
         ''' <summary>The fixed points followed by the pointer's position.</summary>
         Public ReadOnly Property Sketch As List(Of IPoint)
@@ -248,7 +258,7 @@ Namespace ESRI.ArcGIS.Display
             If Display IsNot Nothing Then Display.Invalidate(Nothing, True, esriScreenCache.esriNoScreenCache)
         End Sub
 
-        Public Sub Start(ByVal point As IPoint)
+        Public Sub Start(ByVal point As IPoint) Implements INewSketchFeedback.Start
             m_points.Clear()
             m_points.Add(CType(CType(point, esriSystem.IClone).Clone(), IPoint))
             m_current = Nothing
@@ -256,12 +266,12 @@ Namespace ESRI.ArcGIS.Display
             Changed()
         End Sub
 
-        Public Sub AddPoint(ByVal point As IPoint)
+        Public Sub AddPoint(ByVal point As IPoint) Implements INewSketchFeedback.AddPoint
             m_points.Add(CType(CType(point, esriSystem.IClone).Clone(), IPoint))
             Changed()
         End Sub
 
-        Public Sub MoveTo(ByVal point As IPoint)
+        Public Sub MoveTo(ByVal point As IPoint) Implements INewSketchFeedback.MoveTo
             m_current = CType(CType(point, esriSystem.IClone).Clone(), IPoint)
             Changed()
         End Sub
@@ -273,52 +283,23 @@ Namespace ESRI.ArcGIS.Display
     End Class
 
     Public Interface INewLineFeedback
-        Property Display As IScreenDisplay
-        Sub Start(ByVal point As IPoint)
-        Sub AddPoint(ByVal point As IPoint)
-        Sub MoveTo(ByVal point As IPoint)
+        Inherits INewSketchFeedback
         Function [Stop]() As IPolyline
     End Interface
 
     Public Interface INewPolygonFeedback
-        Property Display As IScreenDisplay
-        Sub Start(ByVal point As IPoint)
-        Sub AddPoint(ByVal point As IPoint)
-        Sub MoveTo(ByVal point As IPoint)
+        Inherits INewSketchFeedback
         Function [Stop]() As IPolygon
     End Interface
 
     Public Interface INewCircleFeedback
-        Property Display As IScreenDisplay
-        Sub Start(ByVal point As IPoint)
-        Sub MoveTo(ByVal point As IPoint)
+        Inherits INewSketchFeedback
         Function [Stop]() As ICircularArc
     End Interface
 
     Public Class NewLineFeedback
         Inherits FeedbackBase
         Implements INewLineFeedback
-
-        Private Property DisplayI As IScreenDisplay Implements INewLineFeedback.Display
-            Get
-                Return Display
-            End Get
-            Set(ByVal value As IScreenDisplay)
-                Display = value
-            End Set
-        End Property
-
-        Private Sub StartI(ByVal point As IPoint) Implements INewLineFeedback.Start
-            Start(point)
-        End Sub
-
-        Private Sub AddPointI(ByVal point As IPoint) Implements INewLineFeedback.AddPoint
-            AddPoint(point)
-        End Sub
-
-        Private Sub MoveToI(ByVal point As IPoint) Implements INewLineFeedback.MoveTo
-            MoveTo(point)
-        End Sub
 
         ''' <summary>The sketched line through its fixed points, or to the pointer if only one.</summary>
         Public Function [Stop]() As IPolyline Implements INewLineFeedback.Stop
@@ -340,27 +321,6 @@ Namespace ESRI.ArcGIS.Display
         Inherits FeedbackBase
         Implements INewPolygonFeedback
 
-        Private Property DisplayI As IScreenDisplay Implements INewPolygonFeedback.Display
-            Get
-                Return Display
-            End Get
-            Set(ByVal value As IScreenDisplay)
-                Display = value
-            End Set
-        End Property
-
-        Private Sub StartI(ByVal point As IPoint) Implements INewPolygonFeedback.Start
-            Start(point)
-        End Sub
-
-        Private Sub AddPointI(ByVal point As IPoint) Implements INewPolygonFeedback.AddPoint
-            AddPoint(point)
-        End Sub
-
-        Private Sub MoveToI(ByVal point As IPoint) Implements INewPolygonFeedback.MoveTo
-            MoveTo(point)
-        End Sub
-
         Public Function [Stop]() As IPolygon Implements INewPolygonFeedback.Stop
             Finish()
             Dim pg As New Polygon
@@ -381,23 +341,6 @@ Namespace ESRI.ArcGIS.Display
                 Return True
             End Get
         End Property
-
-        Private Property DisplayI As IScreenDisplay Implements INewCircleFeedback.Display
-            Get
-                Return Display
-            End Get
-            Set(ByVal value As IScreenDisplay)
-                Display = value
-            End Set
-        End Property
-
-        Private Sub StartI(ByVal point As IPoint) Implements INewCircleFeedback.Start
-            Start(point)
-        End Sub
-
-        Private Sub MoveToI(ByVal point As IPoint) Implements INewCircleFeedback.MoveTo
-            MoveTo(point)
-        End Sub
 
         ''' <summary>A full circle centred on the start point through the last point.</summary>
         Public Function [Stop]() As ICircularArc Implements INewCircleFeedback.Stop
