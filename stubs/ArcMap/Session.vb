@@ -326,11 +326,7 @@ Public Class Session
         For Each w As ITableWindow In TableWindowClass.OpenWindows.ToList()
             CType(w, Form).Close()
         Next
-        FeedbackBaseClear()
-        Form.Dispose()
-    End Sub
-
-    Private Shared Sub FeedbackBaseClear()
         ESRI.ArcGIS.Display.FeedbackBase.Active.Clear()
+        Form.Dispose()
     End Sub
 End Class

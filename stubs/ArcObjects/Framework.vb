@@ -583,44 +583,37 @@ Namespace ESRI.ArcGIS.Editor
     End Interface
 End Namespace
 
-Namespace ESRI.ArcGIS.ADF
-    ''' <summary>The component categories the add-in's classes register in, by class id.</summary>
-    Friend Module CategoryRegistry
-        Public Function ClassIdOf(ByVal regKey As String) As Guid
+Namespace ESRI.ArcGIS.ADF.CATIDs
+    ''' <summary>
+    ''' A component category: the class ids registered in it, taken from the registry key. Each
+    ''' category class closes the generic type, so each keeps its own list.
+    ''' </summary>
+    Public MustInherit Class ComponentCategory(Of TCategory)
+        Public Shared ReadOnly ClassIds As New List(Of Guid)
+
+        Private Shared Function ClassIdOf(ByVal regKey As String) As Guid
             Return New Guid(regKey.Substring(regKey.LastIndexOf("{"c) + 1).TrimEnd("}"c))
         End Function
-    End Module
-End Namespace
 
-Namespace ESRI.ArcGIS.ADF.CATIDs
-    Public NotInheritable Class MxCommands
-        Public Shared ReadOnly ClassIds As New List(Of Guid)
         Public Shared Sub Register(ByVal regKey As String)
             If Not ClassIds.Contains(ClassIdOf(regKey)) Then ClassIds.Add(ClassIdOf(regKey))
         End Sub
+
         Public Shared Sub Unregister(ByVal regKey As String)
             ClassIds.Remove(ClassIdOf(regKey))
         End Sub
+    End Class
+
+    Public NotInheritable Class MxCommands
+        Inherits ComponentCategory(Of MxCommands)
     End Class
 
     Public NotInheritable Class MxCommandBars
-        Public Shared ReadOnly ClassIds As New List(Of Guid)
-        Public Shared Sub Register(ByVal regKey As String)
-            If Not ClassIds.Contains(ClassIdOf(regKey)) Then ClassIds.Add(ClassIdOf(regKey))
-        End Sub
-        Public Shared Sub Unregister(ByVal regKey As String)
-            ClassIds.Remove(ClassIdOf(regKey))
-        End Sub
+        Inherits ComponentCategory(Of MxCommandBars)
     End Class
 
     Public NotInheritable Class MxDockableWindows
-        Public Shared ReadOnly ClassIds As New List(Of Guid)
-        Public Shared Sub Register(ByVal regKey As String)
-            If Not ClassIds.Contains(ClassIdOf(regKey)) Then ClassIds.Add(ClassIdOf(regKey))
-        End Sub
-        Public Shared Sub Unregister(ByVal regKey As String)
-            ClassIds.Remove(ClassIdOf(regKey))
-        End Sub
+        Inherits ComponentCategory(Of MxDockableWindows)
     End Class
 End Namespace
 
