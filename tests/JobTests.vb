@@ -389,7 +389,7 @@ Public Class JobTests
             SelectAt(s, Pixel(s, 137.2, -5.1))
             SelectAt(s, Pixel(s, 137.05, -4.7), 1)
             Press(w, "btnFlagTrue")
-            Assert.Equal({1, DBNull.Value, 1}, Enumerable.Range(0, 3).Select(Function(i) Value(s, "Craters", i, "FLAG")).ToArray())
+            Assert.Equal({1, 0, 1}, Enumerable.Range(0, 3).Select(Function(i) Value(s, "Craters", i, "FLAG")).ToArray())
             SelectAt(s, Pixel(s, 137.05, -4.7))
             Press(w, "btnFlagFalse")
             Assert.Equal(0, CInt(Value(s, "Craters", 2, "FLAG")))
@@ -421,6 +421,30 @@ Public Class JobTests
             Assert.Equal({crater.Y, crater.X}, {CDbl(Value(s, "Craters", 0, "LAT")), CDbl(Value(s, "Craters", 0, "LON"))})
             Assert.NotEqual(137.2, crater.X)
             Assert.True(CDbl(Value(s, "Craters", 0, "RIM_DIA")) > 0)
+        Finally
+            s.Close()
+        End Try
+    End Sub
+
+    ''' <summary>Mode 7: a new crater at the line's midpoint, the line stored in Ejecta and linked to it.</summary>
+    <Fact>
+    Public Sub ByMultiPointLineCreatesTheCraterAndTheLinkedLine()
+        Dim s As Session = Open(CraterFolder(flag:=True, doubles:="LAT LON RIM_DIA"))
+        Try
+            Dim w As Control = OpenWindow(s)
+            ChooseLink(w, "Ejecta", "CRATER_ID", "Craters", "CRATER_ID")
+            ChooseMode(s, 7)
+            ClickButton(s, "By MultiPoint Line")
+            Dim a As Drawing.Point = Pixel(s, 137.0, -5.3), b As Drawing.Point = Pixel(s, 137.4, -4.9)
+            Sketch(s, {a, b})
+            Dim pa As IPoint = MapPoint(s, a), pb As IPoint = MapPoint(s, b)
+            Dim mid As Double() = Midpoint(pa.X, pa.Y, pb.X, pb.Y)
+            Dim crater As IPoint = CType(Layer(s, "Craters").FeatureClass.GetFeature(3).Shape, IPoint)
+            Assert.Equal(mid(0), crater.X, 6)
+            Assert.Equal(mid(1), crater.Y, 6)
+            Assert.Equal(GeodesicKm(pa.X, pa.Y, pb.X, pb.Y), CDbl(Value(s, "Craters", 3, "RIM_DIA")), 5)
+            Assert.Equal({0, 1}, {CInt(Value(s, "Craters", 3, "CRATER_ID")), CInt(Value(s, "Craters", 3, "FLAG"))})
+            Assert.Equal({0, 1}, {CInt(Value(s, "Ejecta", 2, "CRATER_ID")), CInt(Value(s, "Ejecta", 2, "FLAG"))})
         Finally
             s.Close()
         End Try

@@ -425,19 +425,31 @@ Namespace ESRI.ArcGIS.Geodatabase
             m_fields.List.Add(New Field With {.Name = Field.Name, .Type = Field.Type, .Length = Field.Length,
                                               .Precision = Field.Precision, .Scale = Field.Scale})
             For Each f As Feature In Rows
-                f.Values.Add(DBNull.Value)
+                f.Values.Add(EmptyValue(Field.Type))
             Next
             Save()
         End Sub
 
-        ''' <summary>A new feature with null values; it joins the class when stored.</summary>
+        ''' <summary>A new feature, its numeric values 0 and others null; it joins the class when stored.</summary>
         Public Function CreateFeature() As IFeature Implements IFeatureClass.CreateFeature
             Dim f As New Feature(Me, m_nextOID)
             m_nextOID += 1
             For i As Integer = 2 To m_fields.List.Count - 1
-                f.Values.Add(DBNull.Value)
+                f.Values.Add(EmptyValue(m_fields.List(i).Type))
             Next
             Return f
+        End Function
+
+        ''' <summary>A shapefile stores no nulls in numeric columns: they read 0.</summary>
+        Private Shared Function EmptyValue(ByVal Type As esriFieldType) As Object
+            Select Case Type
+                Case esriFieldType.esriFieldTypeInteger, esriFieldType.esriFieldTypeSmallInteger
+                    Return 0
+                Case esriFieldType.esriFieldTypeDouble, esriFieldType.esriFieldTypeSingle
+                    Return 0.0
+                Case Else
+                    Return DBNull.Value
+            End Select
         End Function
 
         Public ReadOnly Property OIDFieldName As String Implements IFeatureClass.OIDFieldName
