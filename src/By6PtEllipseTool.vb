@@ -217,9 +217,12 @@ Public NotInheritable Class By6PtEllipseTool
 
             Dim MyEllipse As B6PTEL = SixPtEllipse(p_PPtColl, pMapSR, pSR)
 
-            ' Leaving here skips the resets at the end; p_PPtColl keeps its points until the next
-            ' OnClick.
-            If MyEllipse.Polygon Is Nothing Then Exit Sub
+            ' Leaving here skips the other resets at the end; the points are dropped so the next
+            ' six clicks start a new sketch.
+            If MyEllipse.Polygon Is Nothing Then
+                p_PPtColl = New Polygon
+                Exit Sub
+            End If
 
             ' Closes the ring before the polygon is drawn or passed on.
             MyEllipse.Polygon.Close()

@@ -177,6 +177,7 @@ Public NotInheritable Class ByPolygonTool
             p_pPFeedback = Nothing
             p_PPtColl = New Polygon
         Else
+            p_pPFeedback.Stop()
             p_pPFeedback = Nothing
             Dim pPoly As IPolygon = p_PPtColl
             pPoly.Close()

@@ -594,8 +594,8 @@ Public Module OtherSubsFuncts
 
             Case 5
                 ' Mode 5 adds the extent fields to the link source point layer, because
-                ' RunMode writes the extent there.
-                If g_ExtentEnabled = True And pLinkPoint.FeatureClass.ShapeType = esriGeometryType.esriGeometryPoint Then
+                ' RunMode writes the extent there. Mode 5 runs without a source layer too.
+                If g_ExtentEnabled = True AndAlso Not pLinkPoint Is Nothing AndAlso pLinkPoint.FeatureClass.ShapeType = esriGeometryType.esriGeometryPoint Then
                     AddField(pLinkPoint, g_fEXmin, esriFieldType.esriFieldTypeDouble, , 2, 18)
                     AddField(pLinkPoint, g_fEXmax, esriFieldType.esriFieldTypeDouble, , 2, 18)
                     AddField(pLinkPoint, g_fEYmin, esriFieldType.esriFieldTypeDouble, , 2, 18)
@@ -2636,7 +2636,7 @@ Public Module OtherSubsFuncts
                 ' h is the cosine of twice the angular distance from the equator to the
                 ' midpoint. The division by ff breaks down when both points lie on the
                 ' equator.
-                If Not IsNumeric(h) Then h = 0 ' trig values in Vincenty's formulas are undefined on equatorial lines, so the term is replaced by zero
+                If Double.IsNaN(h) Then h = 0 ' trig values in Vincenty's formulas are undefined on equatorial lines, so the term is replaced by zero
 
                 ' From this line on, f holds the C coefficient of the iteration and no longer
                 ' holds a reduced latitude. The flattening is still available in e.
@@ -2833,7 +2833,7 @@ Public Module OtherSubsFuncts
     End Function
 
     ''' <summary>
-    ''' Returns Nothing only when the layer is Nothing.
+    ''' Returns Nothing when the layer is Nothing or has no such field.
     ''' </summary>
     Public Function GetFieldByName(ByVal FieldName As String, ByVal pFLayer As IFeatureLayer) As IField
         If pFLayer Is Nothing Then
@@ -2851,6 +2851,9 @@ Public Module OtherSubsFuncts
 
         'Determine FieldIndex from FieldName
         iFieldIndex = pFClass.Fields.FindField(FieldName)
+        If iFieldIndex = -1 Then
+            Return Nothing
+        End If
         pField = pFields.Field(iFieldIndex)
 
         GetFieldByName = pField

@@ -397,7 +397,7 @@ Public Class JobTests
             s.Close()
         End Try
     End Sub
-    ''' <summary>Mode 6: the crater moves onto the outline, which is stored in Ejecta and linked to it.</summary>
+    ''' <summary>Mode 6: the crater moves onto the outline, which is stored in Ejecta and linked to it; mode 5 stores it alone.</summary>
     <Fact>
     Public Sub ByPolygonStoresTheOutlineLinkedToTheCrater()
         Dim s As Session = Open(CraterFolder(flag:=True, doubles:="LAT LON RIM_DIA"))
@@ -421,6 +421,14 @@ Public Class JobTests
             Assert.Equal({crater.Y, crater.X}, {CDbl(Value(s, "Craters", 0, "LAT")), CDbl(Value(s, "Craters", 0, "LON"))})
             Assert.NotEqual(137.2, crater.X)
             Assert.True(CDbl(Value(s, "Craters", 0, "RIM_DIA")) > 0)
+            ' Mode 5 with no link layers stores the outline in the target layer alone.
+            Find(Of CheckBox)(w, "chkLinkFeatures").Checked = False
+            s.Editor.SetCurrentLayer(Layer(s, "Ejecta"), 0)
+            ChooseMode(s, 5)
+            ClickButton(s, "By Polygon")
+            Sketch(s, px)
+            Assert.Equal(5, CType(Layer(s, "Ejecta").FeatureClass.GetFeature(3).Shape, IPointCollection).PointCount)
+            Assert.Equal({0, 1}, {CInt(Value(s, "Ejecta", 3, "CRATER_ID")), CInt(Value(s, "Ejecta", 3, "FLAG"))})
         Finally
             s.Close()
         End Try

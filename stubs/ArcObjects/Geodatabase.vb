@@ -135,10 +135,9 @@ Namespace ESRI.ArcGIS.Geodatabase
             End Get
         End Property
 
-        ''' <summary>Nothing for an index out of range, such as FindField's -1.</summary>
+        ''' <summary>An index out of range, such as FindField's -1, raises an error.</summary>
         Public ReadOnly Property Field(ByVal Index As Integer) As IField Implements IFields.Field
             Get
-                If Index < 0 OrElse Index >= List.Count Then Return Nothing
                 Return List(Index)
             End Get
         End Property
