@@ -98,7 +98,7 @@ Public NotInheritable Class By6PtEllipseTool
             ' hook.
             g_App = hook
 
-            'Disable if it is not Avt
+            'Disable if it is not ArcMap
             If TypeOf hook Is IMxApplication Then
                 MyBase.m_enabled = True
             Else

@@ -93,7 +93,7 @@ Public NotInheritable Class ByCircleTool
     Public Overrides Sub OnCreate(ByVal hook As Object)
         If Not hook Is Nothing Then
             g_App = hook
-            'Disable if it is not Avt
+            'Disable if it is not ArcMap
             If TypeOf hook Is IMxApplication Then
                 MyBase.m_enabled = True
             Else
