@@ -146,7 +146,7 @@ Public NotInheritable Class By3PtCircleTool
         If p_PPtColl.PointCount = 3 Then
 
             ' As in By6PtEllipseTool, the clicked points are projected in place, so ThreePtCircle
-            ' receives them in the Transverse Mercator system pMapSR.
+            ' receives them in the Transverse Mercator system pTMSpatRef.
             Dim polyFill As IPolygon = p_PPtColl
             Dim checkedPoly As IPolygon = DeProjectPolygon(polyFill)
 
@@ -154,11 +154,11 @@ Public NotInheritable Class By3PtCircleTool
             Dim drawPoly As IGeometry = polyFill
             drawPoly.SpatialReference = pEditor.Map.SpatialReference
             drawPoly.Project(pSR)
-            Dim pMapSR As ISpatialReference = CreateTMercatorPCS(drawPoly, GetGCS(pEditor.Map.SpatialReference))
+            Dim pTMSpatRef As ISpatialReference = CreateTMercatorPCS(drawPoly, GetGCS(pEditor.Map.SpatialReference))
             drawPoly.SpatialReference = pSR
-            drawPoly.Project(pMapSR)
+            drawPoly.Project(pTMSpatRef)
 
-            Dim MyCircle As B3PTCR = ThreePtCircle(p_PPtColl, pMapSR, pSR)
+            Dim MyCircle As B3PTCR = ThreePtCircle(p_PPtColl, pTMSpatRef, pSR)
 
             If MyCircle.Polygon Is Nothing Then
                 p_PPtColl = New Polygon

@@ -199,7 +199,7 @@ Public NotInheritable Class By6PtEllipseTool
 
             ' polyFill, drawPoly and p_PPtColl all reference the same polygon, so the Project
             ' calls below reproject the clicked points in place and SixPtEllipse receives them in
-            ' pMapSR.
+            ' pTMSpatRef.
             Dim polyFill As IPolygon = p_PPtColl
             Dim checkedPoly As IPolygon = DeProjectPolygon(polyFill)
 
@@ -211,11 +211,11 @@ Public NotInheritable Class By6PtEllipseTool
             drawPoly.Project(pSR)
             ' Builds the Transverse Mercator system from the polygon while it is still in pSR,
             ' before the projection below.
-            Dim pMapSR As ISpatialReference = CreateTMercatorPCS(drawPoly, GetGCS(pEditor.Map.SpatialReference))
+            Dim pTMSpatRef As ISpatialReference = CreateTMercatorPCS(drawPoly, GetGCS(pEditor.Map.SpatialReference))
             drawPoly.SpatialReference = pSR
-            drawPoly.Project(pMapSR)
+            drawPoly.Project(pTMSpatRef)
 
-            Dim MyEllipse As B6PTEL = SixPtEllipse(p_PPtColl, pMapSR, pSR)
+            Dim MyEllipse As B6PTEL = SixPtEllipse(p_PPtColl, pTMSpatRef, pSR)
 
             ' Leaving here skips the other resets at the end; the points are dropped so the next
             ' six clicks start a new sketch.

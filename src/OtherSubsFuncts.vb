@@ -1925,13 +1925,13 @@ Public Module OtherSubsFuncts
         Dim AC As Double
         Dim BC As Double
         Dim s As Double
-        Dim Ax As Double
-        Dim Ay As Double
+        Dim CenterY As Double
+        Dim CenterX As Double
         Dim pFPoint As IPoint
         Dim pEOPoint As IPoint
         Dim pLPoint As IPoint
         Dim iPoint As IPoint
-        Dim ECC As Double
+        Dim Radius As Double
         Dim pCircle As IPolygon
         Dim B3C As B3PTCR
         Dim B3PN As B3PTCR
@@ -1980,17 +1980,17 @@ Public Module OtherSubsFuncts
                 Exit Function
             End If
 
-            Ay = ((TY * FY * (pEOPoint.Y - pFPoint.Y)) + _
+            CenterX = ((TY * FY * (pEOPoint.Y - pFPoint.Y)) + _
                  (FY * (pEOPoint.X + pLPoint.X)) - (TY * (pLPoint.X + pFPoint.X))) / (2 * (FY - TY))
 
             If TY <> 0 Then
-                Ax = ((((-1) * ((Ay - ((pEOPoint.X + pLPoint.X) / 2)) / TY)) + ((pEOPoint.Y + pLPoint.Y) / 2)))
+                CenterY = ((((-1) * ((CenterX - ((pEOPoint.X + pLPoint.X) / 2)) / TY)) + ((pEOPoint.Y + pLPoint.Y) / 2)))
             Else
-                Ax = ((((-1) * ((Ay - ((pLPoint.X + pFPoint.X) / 2)) / FY)) + ((pLPoint.Y + pFPoint.Y) / 2)))
+                CenterY = ((((-1) * ((CenterX - ((pLPoint.X + pFPoint.X) / 2)) / FY)) + ((pLPoint.Y + pFPoint.Y) / 2)))
             End If
 
             iPoint = New Point
-            iPoint.PutCoords(Ay, Ax)
+            iPoint.PutCoords(CenterX, CenterY)
 
             AB = Math.Sqrt(((pEOPoint.X - pLPoint.X) * (pEOPoint.X - pLPoint.X)) + _
                            ((pEOPoint.Y - pLPoint.Y) * (pEOPoint.Y - pLPoint.Y)))
@@ -2002,7 +2002,7 @@ Public Module OtherSubsFuncts
             ' This is the circumradius abc / (4 * area), with the area from Heron's formula. A
             ' 3-4-5 triangle gives 60 / (4 * 6) = 2.5, which is half the hypotenuse.
             s = ((AB + BC + AC) / 2)
-            ECC = (AB * BC * AC) / (4 * (Math.Sqrt(s * (s - AB) * (s - BC) * (s - AC))))
+            Radius = (AB * BC * AC) / (4 * (Math.Sqrt(s * (s - AB) * (s - BC) * (s - AC))))
 
             pPtColl = New Polygon
             theta = 0
@@ -2012,8 +2012,8 @@ Public Module OtherSubsFuncts
             ' tests below add the signs.
             Do While theta <= 360
                 angle = ToRad(theta)
-                FX = Math.Sqrt(((ECC ^ 2) * (ECC ^ 2)) / ((ECC ^ 2) + ((ECC ^ 2) * (Math.Tan(angle) ^ 2))))
-                FY = Math.Sqrt(((ECC ^ 2) * ((ECC ^ 2) - (FX ^ 2))) / (ECC ^ 2))
+                FX = Math.Sqrt(((Radius ^ 2) * (Radius ^ 2)) / ((Radius ^ 2) + ((Radius ^ 2) * (Math.Tan(angle) ^ 2))))
+                FY = Math.Sqrt(((Radius ^ 2) * ((Radius ^ 2) - (FX ^ 2))) / (Radius ^ 2))
 
                 'Move quadrat coordinates to respective sections within the plane
                 If theta >= 90 And theta < 180 Then
@@ -2110,7 +2110,7 @@ Public Module OtherSubsFuncts
         Dim dysq As Double
         Dim aJ As Double
         Dim aI As Double
-        Dim ecc As Double
+        Dim RotAngle As Double
         Dim VZ As Double
         Dim VX As Double
         Dim VY As Double
@@ -2195,7 +2195,7 @@ Public Module OtherSubsFuncts
             pEllPts = New Polygon
             dxSqr = (dx2 ^ 2)
             dySqr = (dy2 ^ 2)
-            ecc = ToRad(MajorA)
+            RotAngle = ToRad(MajorA)
 
             ' There are 361 vertices because 0° and 360° coincide, which closes the ring. The
             ' tan form yields only |cos| and |sin| sizes, and the quadrant tests below restore
@@ -2217,8 +2217,8 @@ Public Module OtherSubsFuncts
 
                 ' Rotates each vertex by MajorA about the origin, then shifts it to the
                 ' centroid.
-                x = VX * Math.Cos(ecc) - VY * Math.Sin(ecc)
-                VZ = VX * Math.Sin(ecc) + VY * Math.Cos(ecc)
+                x = VX * Math.Cos(RotAngle) - VY * Math.Sin(RotAngle)
+                VZ = VX * Math.Sin(RotAngle) + VY * Math.Cos(RotAngle)
 
                 iPoint = New Point
                 iPoint.X = x + pSAAPoint.X
@@ -2959,13 +2959,13 @@ Public Module OtherSubsFuncts
         'following L'Huilier's theorem and applied to the radius squared, yielding the area.
         'The result is negative when the triangle is traversed in the opposite direction.
 
-        Dim Bases As Double
-        Dim bearing23 As Double
-        Dim bearing21 As Double
-        Dim bearing31 As Double
-        Dim bearing32 As Double
-        Dim coefbear31 As Double
-        Dim triangleAngularDegrees As Double
+        Dim dLat As Double
+        Dim sideAB As Double
+        Dim bearingAB As Double
+        Dim sideBC As Double
+        Dim bearingAC As Double
+        Dim sideCA As Double
+        Dim sphericalExcess As Double
         Dim triangleAREA As Double
 
         Dim X1 As Double
@@ -2989,56 +2989,56 @@ Public Module OtherSubsFuncts
         'convert the coordinates to radians
         y1 = ToRad((pPointA.Y))
         y2 = ToRad((pPointB.Y))
-        Bases = y1 - y2
+        dLat = y1 - y2
         X1 = ToRad((pPointA.X - pPointB.X))
         x2 = -X1
         'haversine: a = sin^2(dLat/2) + cos(lat p1) cos(lat p2) sin^2(dLon/2)
-        m = System.Math.Sin(Bases / 2) ^ 2 + System.Math.Cos(y1) * System.Math.Cos(y2) * System.Math.Sin(X1 / 2) ^ 2
+        m = System.Math.Sin(dLat / 2) ^ 2 + System.Math.Cos(y1) * System.Math.Cos(y2) * System.Math.Sin(X1 / 2) ^ 2
         ma = 2 * ATan2(System.Math.Sqrt(m), System.Math.Sqrt(1 - m))
         ' ma is the central angle between A and B, from the haversine. mb is the initial
         ' bearing from A to B, in the range -Pi to Pi.
         mb = ATan2(System.Math.Sin(-1 * X1) * System.Math.Cos(y2), System.Math.Cos(y1) * System.Math.Sin(y2) - System.Math.Sin(y1) * System.Math.Cos(y2) * System.Math.Cos(-1 * X1))
-        bearing23 = ma
-        bearing21 = mb
+        sideAB = ma
+        bearingAB = mb
 
         y1 = ToRad(pPointB.Y)
         y2 = ToRad(pPointC.Y)
-        Bases = y1 - y2
+        dLat = y1 - y2
         X1 = ToRad((pPointB.X - pPointC.X))
-        m = System.Math.Sin(Bases / 2) ^ 2 + System.Math.Cos(y1) * System.Math.Cos(y2) * System.Math.Sin(X1 / 2) ^ 2
+        m = System.Math.Sin(dLat / 2) ^ 2 + System.Math.Cos(y1) * System.Math.Cos(y2) * System.Math.Sin(X1 / 2) ^ 2
         ma = 2 * ATan2(System.Math.Sqrt(m), System.Math.Sqrt(1 - m))
-        bearing31 = ma
+        sideBC = ma
 
         y1 = ToRad((pPointC.Y))
         y2 = ToRad((pPointA.Y))
-        Bases = y1 - y2
+        dLat = y1 - y2
         X1 = ToRad((pPointC.X - pPointA.X))
-        m = System.Math.Sin(Bases / 2) ^ 2 + System.Math.Cos(y1) * System.Math.Cos(y2) * System.Math.Sin(X1 / 2) ^ 2
+        m = System.Math.Sin(dLat / 2) ^ 2 + System.Math.Cos(y1) * System.Math.Cos(y2) * System.Math.Sin(X1 / 2) ^ 2
         ma = 2 * ATan2(System.Math.Sqrt(m), System.Math.Sqrt(1 - m))
-        coefbear31 = ma
+        sideCA = ma
         ' This is the initial bearing from A to C. Its difference from the A-to-B bearing
         ' tells which side of the line from A to B the point C lies on.
-        bearing32 = ATan2(System.Math.Sin(X1) * System.Math.Cos(y1), System.Math.Cos(y2) * System.Math.Sin(y1) - System.Math.Sin(y2) * System.Math.Cos(y1) * System.Math.Cos(X1))
+        bearingAC = ATan2(System.Math.Sin(X1) * System.Math.Cos(y1), System.Math.Cos(y2) * System.Math.Sin(y1) - System.Math.Sin(y2) * System.Math.Cos(y1) * System.Math.Cos(X1))
 
         'limit -Pi to Pi => 0 to 2Pi
-        If bearing21 < 0 Then bearing21 = bearing21 + (2 * Pi)
-        If bearing32 < 0 Then bearing32 = bearing32 + (2 * Pi)
+        If bearingAB < 0 Then bearingAB = bearingAB + (2 * Pi)
+        If bearingAC < 0 Then bearingAC = bearingAC + (2 * Pi)
 
         'obtain the orientation from the azimuth difference (azimuth one minus azimuth two)
 
-        Dim brRead As Double
+        Dim bearingDiff As Double
         ' The difference of the two bearings sets the sign of the area. For example, 10°
         ' toward B and 50° toward C give +40°, which is more than 0 and less than Pi, so the
         ' sign is +1. A difference above Pi wraps around and flips the sign.
-        brRead = bearing32 - bearing21
-        If brRead > 0 Then
-            If brRead > Pi Then
+        bearingDiff = bearingAC - bearingAB
+        If bearingDiff > 0 Then
+            If bearingDiff > Pi Then
                 dblMult = -1
             Else
                 dblMult = 1
             End If
         Else
-            If (System.Math.Abs(brRead) > Pi) Then
+            If (System.Math.Abs(bearingDiff) > Pi) Then
                 dblMult = 1
             Else
                 dblMult = -1
@@ -3047,19 +3047,19 @@ Public Module OtherSubsFuncts
 
 
         'Apply L'Huilier's formula for the area of a spherical triangle
-        Dim sVrgns As Double
-        Dim sVRGNX As Double
-        sVrgns = (bearing23 + bearing31 + coefbear31) / 2
+        Dim semiPerimeter As Double
+        Dim tanQuarterExcess As Double
+        semiPerimeter = (sideAB + sideBC + sideCA) / 2
         ' This is L'Huilier's term, tan(E/4). When the three corners are collinear, for
         ' example when a segment passes through the centroid, one factor is zero and the
         ' triangle adds no area.
-        sVRGNX = System.Math.Sqrt(System.Math.Tan(sVrgns / 2) * System.Math.Tan((sVrgns - bearing23) / 2) * System.Math.Tan((sVrgns - bearing31) / 2) * System.Math.Tan((sVrgns - coefbear31) / 2))
+        tanQuarterExcess = System.Math.Sqrt(System.Math.Tan(semiPerimeter / 2) * System.Math.Tan((semiPerimeter - sideAB) / 2) * System.Math.Tan((semiPerimeter - sideBC) / 2) * System.Math.Tan((semiPerimeter - sideCA) / 2))
 
-        triangleAngularDegrees = System.Math.Atan(sVRGNX) * 4
+        sphericalExcess = System.Math.Atan(tanQuarterExcess) * 4
 
         ' The excess E is in radians, so the area comes out in the square of the radius unit.
         ' With radii in metres this is m², which CalculateEjAreaVals divides by 1,000,000.
-        SphericalTriangleArea2 = ((Radius ^ 2) * triangleAngularDegrees * dblMult)
+        SphericalTriangleArea2 = ((Radius ^ 2) * sphericalExcess * dblMult)
 
     End Function
 
