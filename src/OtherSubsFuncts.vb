@@ -219,13 +219,11 @@ Public Module OtherSubsFuncts
         Dim pTargetLayer As IFeatureLayer
         Dim pLinkPolyl As IFeatureLayer
         Dim pLinkPoint As IFeatureLayer
-        Dim iLAT, iLON, iRimDia, iMinorAxis, iMajorAzim, iCenterPT As Double
+        Dim iRimDia, iMinorAxis, iCenterPT As Double
         Dim iCenterPK As Double
         Dim iEjExt1, iEjExt2 As Double
-        Dim iArea, iPerim1, iLobate1 As Double
-        Dim iPerim2, iLobate2 As Double
         Dim AssignVals As EJATTS
-        Dim pEjEALine, pEjArea1, pEjEA2, pEjArea2 As IPolygon
+        Dim pEjArea1, pEjEA2 As IPolygon
         Dim PL1, PL2 As IPolyline
         Dim pPTLL As PTLATLON
         Dim ItsLinked As Boolean
@@ -1210,7 +1208,6 @@ Public Module OtherSubsFuncts
     Public Function MovePoint(ByVal FLayer As IFeatureLayer, ByVal pPoint As IPoint, ByVal pLine As IPolyline, _
                               ByVal pSpatRef As ISpatialReference) As PTLATLON
 
-        Dim pNewPoly As Long
         Dim pEditor As IEditor
         Dim pFeatureCursor As IFeatureCursor
         Dim pFeature As IFeature
@@ -1315,7 +1312,6 @@ Public Module OtherSubsFuncts
     Public Function MovePointAlongPLine(ByVal FLayer As IFeatureLayer, ByVal pPolyline As IPolyline, _
                                         ByVal pSpatRef As ISpatialReference) As PTLATLON
 
-        Dim pNewPoly As Long
         Dim pEditor As IEditor
         Dim pFeatureCursor As IFeatureCursor
         Dim pFeature As IFeature
@@ -1739,7 +1735,6 @@ Public Module OtherSubsFuncts
     ''' </summary>
     Public Function MultiPPolygon(ByVal pPointColl As IPointCollection, ByVal pPolyGeom As IGeometry, _
                                   ByVal pTMSpatRef As ISpatialReference) As BPOLYG
-        Dim i As Double
         Dim xAvg As Double
         Dim yAvg As Double
         Dim vrx As Double
@@ -1910,17 +1905,13 @@ Public Module OtherSubsFuncts
         Dim pMinorAxis As IPolyline
         Dim pAEDSpatialRef As ISpatialReference
         Dim pPtColl As IPointCollection4
-        Dim dbAEdAzimuth As Double
         Dim angle As Double
         Dim theta As Double
-        Dim r As Double
-        Dim TX As Double
         Dim TY As Double
         Dim FX As Double
         Dim FY As Double
         Dim VX As Double
         Dim VY As Double
-        Dim k As Double
         Dim AB As Double
         Dim AC As Double
         Dim BC As Double
@@ -2089,12 +2080,9 @@ Public Module OtherSubsFuncts
     Public Function SixPtEllipse(ByVal pPointColl As IPointCollection4, ByVal pTMSpatRef As ISpatialReference, _
                                  ByVal pSpatRef As ISpatialReference) As B6PTEL
         Dim pEditor As IEditor
-        Dim pMinorAxis As IPolyline
-        Dim pEOPoint As IPoint
         Dim pLPoint As IPoint
         Dim pSAAPoint As IPoint
         Dim AEDSpatRef As ISpatialReference
-        Dim iDiv As Integer
         Dim loop_var As Integer
         Dim cx As Double
         Dim cy As Double
@@ -2104,7 +2092,6 @@ Public Module OtherSubsFuncts
         Dim dsq As Double
         Dim dsqxy As Double
         Dim sqdiff As Double
-        Dim exy As Double
         Dim e As Double
         Dim dxsq As Double
         Dim dysq As Double
@@ -2593,7 +2580,6 @@ Public Module OtherSubsFuncts
         Dim iter As Integer
 
         Dim TheDis As Double
-        Dim TheRound As Double
 
         a = semiMajorAxis
         b = semiMinorAxis
@@ -2966,15 +2952,11 @@ Public Module OtherSubsFuncts
         Dim bearingAC As Double
         Dim sideCA As Double
         Dim sphericalExcess As Double
-        Dim triangleAREA As Double
 
         Dim X1 As Double
         Dim x2 As Double
-        Dim X3 As Double
         Dim y1 As Double
         Dim y2 As Double
-        Dim y3 As Double
-        Dim z As Double
 
         Dim m As Double
         Dim ma As Double
