@@ -134,7 +134,7 @@ Public Class AttributesDWindow
     Public Sub OnCreate(ByVal hook As Object) Implements ESRI.ArcGIS.Framework.IDockableWindowDef.OnCreate
         ' Every handler reaches the editor and document through g_App, so this must be set before
         ' the window is used.
-        OtherSubsFuncts.g_App = CType(hook, ESRI.ArcGIS.Framework.IApplication)
+        OtherSubsFuncts.g_App = hook
 
         SetEditEvent_OnSave()
         SetEditEvent_OnStop()
@@ -205,7 +205,7 @@ Public Class AttributesDWindow
             Exit Sub
         End If
 
-        OtherSubsFuncts.AssignFieldValue(pFLayer, "INTERIOR_M", cmbIntMorph.Text.ToString)
+        OtherSubsFuncts.AssignFieldValue(pFLayer, "INTERIOR_M", cmbIntMorph.Text)
 
     End Sub
 
@@ -245,7 +245,7 @@ Public Class AttributesDWindow
             Exit Sub
         End If
 
-        OtherSubsFuncts.AssignFieldValue(pFLayer, "EJECTA_M", txtEjMorph.Text.ToString)
+        OtherSubsFuncts.AssignFieldValue(pFLayer, "EJECTA_M", txtEjMorph.Text)
 
     End Sub
 
@@ -308,13 +308,13 @@ Public Class AttributesDWindow
             Exit Sub
         End If
 
-        OtherSubsFuncts.AssignFieldValue(pFLayer, "INTERIOR_M", cmbIntMorph.Text.ToString)
+        OtherSubsFuncts.AssignFieldValue(pFLayer, "INTERIOR_M", cmbIntMorph.Text)
 
         If pFields.FindField("EJECTA_M") = -1 Then
             Exit Sub
         End If
 
-        OtherSubsFuncts.AssignFieldValue(pFLayer, "EJECTA_M", txtEjMorph.Text.ToString)
+        OtherSubsFuncts.AssignFieldValue(pFLayer, "EJECTA_M", txtEjMorph.Text)
 
         If pFields.FindField("PRESERV") = -1 Then
             Exit Sub
@@ -432,7 +432,7 @@ Public Class AttributesDWindow
         Do Until pLayer Is Nothing
             ' The layer already picked as source is left out, so target and source cannot be the
             ' same layer by name.
-            If UCase(pLayer.Name) <> UCase(cmbSLayer.Text.ToString) Then
+            If UCase(pLayer.Name) <> UCase(cmbSLayer.Text) Then
                 pFeatureLayer = pLayer
                 pDataset = pFeatureLayer.FeatureClass
                 pWorkspace = pDataset.Workspace
@@ -451,7 +451,7 @@ Public Class AttributesDWindow
     Private Sub cmbTLayer_DropDownClosed(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbTLayer.DropDownClosed
         OtherSubsFuncts.SetSelectElementTool()
         ' Closing the list with nothing chosen clears the layer global and the field list.
-        If cmbTLayer.Text.ToString = "" Then
+        If cmbTLayer.Text = "" Then
             OtherSubsFuncts.g_sLinkPolyline = ""
             cmbTField.Items.Clear()
         End If
@@ -462,7 +462,7 @@ Public Class AttributesDWindow
         Dim pFLayer As IFeatureLayer
         cmbTField.Items.Clear()
         If cmbTLayer.SelectedIndex > -1 Then
-            OtherSubsFuncts.g_sLinkPolyline = cmbTLayer.Text.ToString
+            OtherSubsFuncts.g_sLinkPolyline = cmbTLayer.Text
             pFLayer = OtherSubsFuncts.GetEditLayerByName(OtherSubsFuncts.g_sLinkPolyline)
             pFC = pFLayer.FeatureClass
             pFields = pFC.Fields
@@ -473,17 +473,17 @@ Public Class AttributesDWindow
             ' matching the Integer value copied from the source point.
             For n = 0 To pFields.FieldCount - 1
                 '** Only integer fields other than the OID field are added **
-                If pFields.Field(n).Type = esriFieldType.esriFieldTypeInteger AndAlso UCase(pFields.Field(n).Name.ToString) <> UCase(pFC.OIDFieldName) Then
+                If pFields.Field(n).Type = esriFieldType.esriFieldTypeInteger AndAlso UCase(pFields.Field(n).Name) <> UCase(pFC.OIDFieldName) Then
                     'Exclude Length/Shape Length fields. 
                     Try
                         ' A class without a length field makes this lookup throw; the empty name
                         ' then excludes no field.
-                        sLenField = UCase(pFC.LengthField.Name.ToString)
+                        sLenField = UCase(pFC.LengthField.Name)
                     Catch ex As Exception
                         sLenField = ""
                     End Try
-                    If UCase(pFields.Field(n).Name.ToString) <> UCase(sLenField) AndAlso UCase(pFields.Field(n).Name.ToString) <> UCase(pFC.ShapeFieldName) Then
-                        cmbTField.Items.Add(pFields.Field(n).Name.ToString)
+                    If UCase(pFields.Field(n).Name) <> UCase(sLenField) AndAlso UCase(pFields.Field(n).Name) <> UCase(pFC.ShapeFieldName) Then
+                        cmbTField.Items.Add(pFields.Field(n).Name)
                     End If
                 End If
             Next
@@ -496,10 +496,10 @@ Public Class AttributesDWindow
         OtherSubsFuncts.SetSelectElementTool()
         ' The field global is set both here and in SelectedIndexChanged so it follows either way
         ' the choice is made.
-        OtherSubsFuncts.g_sLinkPolylineField = cmbTField.Text.ToString
+        OtherSubsFuncts.g_sLinkPolylineField = cmbTField.Text
     End Sub
     Private Sub cmbTField_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbTField.SelectedIndexChanged
-        OtherSubsFuncts.g_sLinkPolylineField = cmbTField.Text.ToString
+        OtherSubsFuncts.g_sLinkPolylineField = cmbTField.Text
     End Sub
     Private Sub cmbSLayer_DropDown(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbSLayer.DropDown
         Dim pEditor As IEditor
@@ -530,7 +530,7 @@ Public Class AttributesDWindow
         Do Until pLayer Is Nothing
             ' The layer already picked as target is left out, so target and source cannot be the
             ' same layer by name.
-            If UCase(pLayer.Name) <> UCase(cmbTLayer.Text.ToString) Then
+            If UCase(pLayer.Name) <> UCase(cmbTLayer.Text) Then
 
                 pFeatureLayer = pLayer
                 pDataset = pFeatureLayer.FeatureClass
@@ -544,7 +544,7 @@ Public Class AttributesDWindow
     End Sub
     Private Sub cmbSLayer_DropDownClosed(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbSLayer.DropDownClosed
         OtherSubsFuncts.SetSelectElementTool()
-        If cmbSLayer.Text.ToString = "" Then
+        If cmbSLayer.Text = "" Then
             OtherSubsFuncts.g_sLinkPoint = ""
             cmbSField.Items.Clear()
         End If
@@ -555,7 +555,7 @@ Public Class AttributesDWindow
         Dim pFLayer As IFeatureLayer
         cmbSField.Items.Clear()
         If cmbSLayer.SelectedIndex > -1 Then
-            OtherSubsFuncts.g_sLinkPoint = cmbSLayer.Text.ToString
+            OtherSubsFuncts.g_sLinkPoint = cmbSLayer.Text
             pFLayer = OtherSubsFuncts.GetEditLayerByName(OtherSubsFuncts.g_sLinkPoint)
             pFC = pFLayer.FeatureClass
             pFields = pFC.Fields
@@ -564,10 +564,10 @@ Public Class AttributesDWindow
             For n = 0 To pFields.FieldCount - 1
                 ' The OID field is offered alongside integer fields, so a point's object id can
                 ' serve as the link value.
-                If UCase(pFields.Field(n).Name.ToString) = UCase(pFC.OIDFieldName) Then
-                    cmbSField.Items.Add(pFields.Field(n).Name.ToString)
+                If UCase(pFields.Field(n).Name) = UCase(pFC.OIDFieldName) Then
+                    cmbSField.Items.Add(pFields.Field(n).Name)
                 ElseIf pFields.Field(n).Type = esriFieldType.esriFieldTypeInteger Then
-                    cmbSField.Items.Add(pFields.Field(n).Name.ToString)
+                    cmbSField.Items.Add(pFields.Field(n).Name)
                 End If
             Next n
         Else
@@ -577,12 +577,12 @@ Public Class AttributesDWindow
     End Sub
     Private Sub cmbSField_DropDownClosed(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbSField.DropDownClosed
         OtherSubsFuncts.SetSelectElementTool()
-        If cmbSField.Text.ToString = "" Then
+        If cmbSField.Text = "" Then
             OtherSubsFuncts.g_sLinkPointField = ""
         End If
     End Sub
     Private Sub cmbSField_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbSField.SelectedIndexChanged
-        OtherSubsFuncts.g_sLinkPointField = cmbSField.Text.ToString
+        OtherSubsFuncts.g_sLinkPointField = cmbSField.Text
     End Sub
 #End Region
 
@@ -615,13 +615,13 @@ Public Class AttributesDWindow
         End If
 
         'Check for a selected layer from the combo boxes 
-        If cmbTLayer.Text.ToString = "" Then
+        If cmbTLayer.Text = "" Then
             MsgBox("On the 'Set Attributes/Link Features' window, under 'Link' tab:" + Chr(13) + _
                    Chr(10) + Chr(13) + Chr(10) + _
                    "Select a 'Target Layer'.", MsgBoxStyle.Exclamation, "No Target Layer")
             Exit Sub
         End If
-        If cmbSLayer.Text.ToString = "" Then
+        If cmbSLayer.Text = "" Then
             MsgBox("On the 'Set Attributes/Link Features' window, under 'Link' tab:" + Chr(13) + _
                    Chr(10) + Chr(13) + Chr(10) + _
                    "Select a 'Source Layer'.", MsgBoxStyle.Exclamation, "No Source Layer")
@@ -629,7 +629,7 @@ Public Class AttributesDWindow
         End If
 
         'Check for a selected field from the combo boxes
-        If cmbTField.Text.ToString = "" Then
+        If cmbTField.Text = "" Then
             MsgBox("On the 'Set Attributes/Link Features' window, under 'Link' tab:" + Chr(13) + _
                    Chr(10) + Chr(13) + Chr(10) + _
                    "Select a 'Target Field'.", MsgBoxStyle.Exclamation, "No Target Field")
@@ -673,7 +673,7 @@ Public Class AttributesDWindow
 
         ' A source field that is not found ends the click without a message and without touching
         ' any polyline.
-        n = pFields_S.FindField(cmbSField.Text.ToString)
+        n = pFields_S.FindField(cmbSField.Text)
         If n = -1 Then Exit Sub
         ' The count checks above leave exactly one selected point, so the first feature from this
         ' cursor is the only one.
@@ -688,7 +688,7 @@ Public Class AttributesDWindow
             MsgBox("From the 'Set Attributes/Link Features' window, under 'Link' tab:" + Chr(13) + _
                     Chr(10) + Chr(13) + Chr(10) + _
                     "The point feature you are trying to link to the polyline has a missing/wrong type [" & _
-                    cmbSField.Text.ToString & "] value.", MsgBoxStyle.Exclamation, "Link Error")
+                    cmbSField.Text & "] value.", MsgBoxStyle.Exclamation, "Link Error")
             Exit Sub
         End Try
 
@@ -698,7 +698,7 @@ Public Class AttributesDWindow
         pFields_T = pFClass_T.Fields
         pFeatCursor = Nothing
 
-        n = pFields_T.FindField(cmbTField.Text.ToString)
+        n = pFields_T.FindField(cmbTField.Text)
         If n = -1 Then Exit Sub
         ' Recycling is off so each NextFeature returns its own feature object, which is needed
         ' because every feature is edited and stored in turn.
@@ -715,7 +715,7 @@ Public Class AttributesDWindow
         Next
 
         ' Redraws all screen caches so the stored values show at once.
-        pEditor.Display.Invalidate(Nothing, True, CShort(esriScreenCache.esriAllScreenCaches))
+        pEditor.Display.Invalidate(Nothing, True, esriScreenCache.esriAllScreenCaches)
 
     End Sub
 #End Region
@@ -838,7 +838,7 @@ Public Class AttributesDWindow
         ' The four parts are joined with no separator, so SLE, R, C and Rd give "SLERCRd", and SLE
         ' with three blank parts gives "SLE". The text box stays editable and is what
         ' btnEjMorphSet writes, so typed text holds until the next combo change overwrites it.
-        txtEjMorph.Text = cmbEjType.Text.ToString & cmbEjB.Text.ToString & cmbEjC.Text.ToString & cmbEjD.Text.ToString
+        txtEjMorph.Text = cmbEjType.Text & cmbEjB.Text & cmbEjC.Text & cmbEjD.Text
     End Sub
 
 End Class

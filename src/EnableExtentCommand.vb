@@ -78,7 +78,7 @@ Public NotInheritable Class EnableExtentCommand
     Public Overrides Sub OnCreate(ByVal hook As Object)
         ' Make sure g_App is assigned
         If Not hook Is Nothing Then
-            g_App = CType(hook, ESRI.ArcGIS.Framework.IApplication)
+            g_App = hook
             If TypeOf hook Is ESRI.ArcGIS.ArcMapUI.IMxApplication Then
                 ' The command is enabled only when hosted in ArcMap; with no hook, m_enabled keeps
                 ' its default.

@@ -166,7 +166,7 @@ Partial Public Class Mode
 
     Public Sub OnCreate(ByVal hook As Object) Implements ESRI.ArcGIS.SystemUI.ICommand.OnCreate
         ' Throws if the hook is not an IApplication; g_App is shared module state set here.
-        g_App = CType(hook, ESRI.ArcGIS.Framework.IApplication)
+        g_App = hook
         SetEditEvent()
     End Sub
 
