@@ -99,7 +99,7 @@ Public NotInheritable Class ByPointTool
             Dim pEditor As IEditor = g_App.FindExtensionByName("ESRI Object Editor")
             ' In ArcMap, where m_enabled is True, this disables the tool when no edit session is
             ' open or g_CraterHMode is outside 0 to 1. Or evaluates every condition.
-            If pEditor.EditState = 0 Or g_CraterHMode < 0 Or g_CraterHMode > 1 Then
+            If pEditor.EditState = esriEditState.esriStateNotEditing Or g_CraterHMode < 0 Or g_CraterHMode > 1 Then
                 Return Not MyBase.m_enabled
             Else
                 Return MyBase.m_enabled

@@ -101,7 +101,7 @@ Public NotInheritable Class ByPolygonTool
             pApp = g_App
             Dim pEditor As IEditor = pApp.FindExtensionByName("ESRI Object Editor")
             ' Disabled when no edit session is open or g_CraterHMode is 8, 9 or 10.
-            If pEditor.EditState = 0 Or g_CraterHMode = 8 Or g_CraterHMode = 9 _
+            If pEditor.EditState = esriEditState.esriStateNotEditing Or g_CraterHMode = 8 Or g_CraterHMode = 9 _
             Or g_CraterHMode = 10 Then
                 Return Not MyBase.m_enabled
             Else
