@@ -97,9 +97,7 @@ Public NotInheritable Class ByPolygonTool
     Public Overrides ReadOnly Property Enabled() As Boolean
         Get
 
-            Dim pApp As IApplication
-            pApp = g_App
-            Dim pEditor As IEditor = pApp.FindExtensionByName("ESRI Object Editor")
+            Dim pEditor As IEditor = g_App.FindExtensionByName("ESRI Object Editor")
             ' Disabled when no edit session is open or g_CraterHMode is 8, 9 or 10.
             If pEditor.EditState = esriEditState.esriStateNotEditing Or g_CraterHMode = 8 Or g_CraterHMode = 9 _
             Or g_CraterHMode = 10 Then

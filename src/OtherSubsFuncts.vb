@@ -1748,7 +1748,7 @@ Public Module OtherSubsFuncts
         Dim loop_var As Integer
         Dim xSigma As Double
         Dim ySigma As Double
-        Dim xProdSum As Double
+        Dim xSqSum As Double
         Dim ySqSum As Double
         Dim m As Double
         Dim h As Double
@@ -1813,7 +1813,7 @@ Public Module OtherSubsFuncts
         xSigma = Math.Sqrt(xSigma / (Num - 1))
         ySigma = Math.Sqrt(ySigma / (Num - 1))
 
-        xProdSum = (Num - 1) * (xSigma ^ 2)
+        xSqSum = (Num - 1) * (xSigma ^ 2)
         ySqSum = (Num - 1) * (ySigma ^ 2)
 
         Ox = voxy - (Num * xAvg * yAvg)
@@ -1821,7 +1821,7 @@ Public Module OtherSubsFuncts
 
         ' m is the slope of y on x and b is its intercept. For the points (0,0), (1,1) and
         ' (2,2): Sum(x*y) - 3 * 1 * 1 = 2, and Sum((x - mean)²) = 2, so m = 1 and b = 0.
-        m = Ox / xProdSum
+        m = Ox / xSqSum
         h = Oy / ySqSum
 
         b = yAvg - (m * xAvg)
